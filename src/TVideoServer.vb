@@ -23,12 +23,13 @@ Public Class TVideoServer : Implements IDisposable
     End Sub
 
     ''' <summary>
-    ''' ThreadRunning is set by the new thread itself, so directly after StartServer it may still be
-    ''' False. A WaitUntilReady call made then returns without waiting.
+    ''' ThreadRunning is set before the thread starts, so a WaitUntilReady call made directly after
+    ''' StartServer waits too.
     ''' </summary>
     Public Sub StartServer()
         Log("Video Server Init")
         KillThread = False
+        ThreadRunning = True
         Dim Thread As New System.Threading.Thread(AddressOf Me.OnThread)
         Thread.Start()
     End Sub
@@ -61,11 +62,12 @@ Public Class TVideoServer : Implements IDisposable
                 vc.Intensity = I
             End If
         Else
-            MessageQue.Enqueue(Message)
             ' Polls every 1 ms until the worker has parsed this message. Only one message can be
-            ' waited on at a time, because MessageToWaitFor is a single field.
+            ' waited on at a time, because MessageToWaitFor is a single field. It is set before the
+            ' message is queued, so the worker cannot parse it unnoticed.
+            If WaitUntilReady And ThreadRunning Then MessageToWaitFor = Message
+            MessageQue.Enqueue(Message)
             If WaitUntilReady And ThreadRunning Then
-                MessageToWaitFor = Message
                 While MessageToWaitFor IsNot Nothing
                     System.Threading.Thread.Sleep(1)
                 End While
@@ -249,6 +251,7 @@ Public Class TVideoServer : Implements IDisposable
     End Sub
 
     Public Shared Sub Log(S As String)
+        Rentelin.Shared.TCommand.Do(Rentelin.Shared.TCommand.TCommandTypes.Info, "Video Server", S)
     End Sub
 
 

@@ -180,20 +180,22 @@ Public Class WMF_Video : Inherits TBaseVideoPlayer
     End Function
 
 
-    Dim _Length As TimeSpan
     Public Overrides ReadOnly Property Length As TimeSpan
         Get
-            Return _Length
+            Dim db As Double
+            WMFDLL.get_length(my_player, db)
+            Return TimeSpan.FromSeconds(db)
         End Get
     End Property
 
-    Dim _Position As TimeSpan
     Public Overrides Property Position As TimeSpan
         Get
-            Return _Position
+            Dim db As Double
+            WMFDLL.get_pos(my_player, db)
+            Return TimeSpan.FromSeconds(db)
         End Get
         Set(value As TimeSpan)
-            _Position = value
+            WMFDLL.set_position(my_player, value.TotalSeconds)
         End Set
     End Property
 
