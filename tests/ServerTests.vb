@@ -8,6 +8,16 @@ Public Class ServerTests
         Return WriteBmp(IO.Path.Combine(Folder, Name), 8, 4, 10, 20, 30)
     End Function
 
+    ''' <summary>
+    ''' A server without a worker, holding the picture a.png under the hash "a".
+    ''' </summary>
+    Private Function ServerWithPicture() As TVideoServer
+        Dim server As New TVideoServer(Device, False)
+        server.Execute(MessageActions.LoadVideo, "a", Picture("a.png"))
+        server.CallSynchron()
+        Return server
+    End Function
+
     <Fact>
     Public Sub ShutDownStopsTheWorkerAfterItDisposedAllContent()
         Dim server As New TVideoServer(Device, False)
@@ -38,18 +48,14 @@ Public Class ServerTests
 
     <Fact>
     Public Sub IntensityIsAppliedWithoutWaitingForTheQueue()
-        Dim server As New TVideoServer(Device, False)
-        server.Execute(MessageActions.LoadVideo, "a", Picture("a.png"))
-        server.CallSynchron()
+        Dim server As TVideoServer = ServerWithPicture()
         server.Execute(MessageActions.SetIntensity, "a", 0.25F)
         Assert.Equal(0.25F, server.Content("a").Intensity)
     End Sub
 
     <Fact>
     Public Sub UnloadRemovesAndDisposesTheContent()
-        Dim server As New TVideoServer(Device, False)
-        server.Execute(MessageActions.LoadVideo, "a", Picture("a.png"))
-        server.CallSynchron()
+        Dim server As TVideoServer = ServerWithPicture()
         Dim vc As TBaseContent = server.Content("a")
         server.Execute(MessageActions.UnloadVideo, "a", Nothing)
         server.CallSynchron()
@@ -74,11 +80,10 @@ Public Class ServerTests
 
     <Fact>
     Public Sub MistakesAreLoggedNotThrown()
-        Dim server As New TVideoServer(Device, False)
+        Dim server As TVideoServer = ServerWithPicture()
         Dim missing As String = IO.Path.Combine(Folder, "missing.png")
         Dim log As String = CaughtLog(
             Sub()
-                server.Execute(MessageActions.LoadVideo, "a", Picture("a.png"))
                 server.Execute(MessageActions.LoadVideo, "a", Picture("a.png"))
                 server.Execute(MessageActions.LoadVideo, "m", missing)
                 server.Execute(MessageActions.PlayVideo, "unknown", 0.0)
