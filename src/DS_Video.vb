@@ -188,10 +188,9 @@ Public Class DS_Video : Inherits TBaseVideoPlayer
 
 
     Public Overrides Sub PlayVideo(Pos As Double)
-        ' The size is set to 1920x1080 on every play. Only the WMF path recreates the texture, so
+        ' The size is read again on every play. Only the WMF path recreates the texture, so
         ' this texture keeps its load-time size.
-        Me.VideoWidth = 1920
-        Me.VideoHeight = 1080
+        DS_VideoDLL.get_size(_VideoWidth, _VideoHeight)
         DS_VideoDLL.play_content(Pos)
     End Sub
 

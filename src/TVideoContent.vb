@@ -106,20 +106,23 @@ Public Class TVideoContent : Inherits TBaseContent
     End Sub
 
     ''' <summary>
-    ''' Playback is stopped before the player is disposed. The mutex is disposed here too, so
-    ''' Dispose later finds it Nothing.
+    ''' Playback is stopped before the player is disposed. The player and texture are disposed
+    ''' holding the mutex, so a frame copy in progress finishes first. The mutex is disposed here
+    ''' too, so Dispose later finds it Nothing.
     ''' </summary>
     Private Sub Unload()
         If video_player IsNot Nothing Then
             If Running = True Then
                 StopContent()
             End If
+            mutex.WaitOne()
             video_player.Dispose()
             video_player = Nothing
             video_texture.Dispose()
             video_texture = Nothing
             video_texture_SRV.Dispose()
             video_texture_SRV = Nothing
+            mutex.ReleaseMutex()
             mutex.Dispose()
             mutex = Nothing
         End If

@@ -82,12 +82,15 @@ Public Class TVideoServer : Implements IDisposable
     Public Sub CallSynchron()
         Dim DeQueMessage As TMessage = Nothing
         While MessageQue.TryDequeue(DeQueMessage)
-            ParseMessage(DeQueMessage)
-            ' The match is by reference, which releases the caller blocked in Execute for this
-            ' exact message.
-            If MessageToWaitFor IsNot Nothing AndAlso DeQueMessage Is MessageToWaitFor Then
-                MessageToWaitFor = Nothing
-            End If
+            Try
+                ParseMessage(DeQueMessage)
+            Finally
+                ' The match is by reference, which releases the caller blocked in Execute for this
+                ' exact message, even when parsing it threw.
+                If MessageToWaitFor IsNot Nothing AndAlso DeQueMessage Is MessageToWaitFor Then
+                    MessageToWaitFor = Nothing
+                End If
+            End Try
         End While
         For Each vi In Me.Content.Values
             vi.GrabCurrentVideo()
@@ -102,10 +105,13 @@ Public Class TVideoServer : Implements IDisposable
                 ' One message per pass with a 10 ms sleep, so a backlog of 50 messages takes at
                 ' least 500 ms to clear.
                 If MessageQue.TryDequeue(DeQueMessage) Then
-                    ParseMessage(DeQueMessage)
-                    If MessageToWaitFor IsNot Nothing AndAlso DeQueMessage Is MessageToWaitFor Then
-                        MessageToWaitFor = Nothing
-                    End If
+                    Try
+                        ParseMessage(DeQueMessage)
+                    Finally
+                        If MessageToWaitFor IsNot Nothing AndAlso DeQueMessage Is MessageToWaitFor Then
+                            MessageToWaitFor = Nothing
+                        End If
+                    End Try
                 End If
                 ' Frames are grabbed on every pass, including passes that had no message.
                 For Each vi In Me.Content.Values

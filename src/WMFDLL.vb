@@ -8,10 +8,10 @@ Public Class WMFDLL
     End Function
 
     ''' <summary>
-    ''' CharSet Unicode marshals the path as a UTF-16 wide string, so non-ASCII paths arrive intact.
-    ''' The player calls load_contentw.
+    ''' The unsuffixed entry takes a narrow string, so the path is marshalled as Ansi. The player
+    ''' calls load_contentw, which takes it as a UTF-16 wide string, so non-ASCII paths arrive intact.
     ''' </summary>
-    <System.Runtime.InteropServices.DllImport("RentelinWMFVideo.dll", EntryPoint:="RentelinWMFVideo_load_content", CharSet:=System.Runtime.InteropServices.CharSet.Unicode)>
+    <System.Runtime.InteropServices.DllImport("RentelinWMFVideo.dll", EntryPoint:="RentelinWMFVideo_load_content", CharSet:=System.Runtime.InteropServices.CharSet.Ansi)>
     Public Shared Function load_content(ByVal player As IntPtr, ByVal path As String) As Integer
     End Function
 

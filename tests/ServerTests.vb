@@ -75,6 +75,9 @@ Public Class ServerTests
             worker.StartServer()
             worker.Execute(MessageActions.LoadVideo, "b", Picture("b.png"), WaitUntilReady:=True)
             Assert.True(worker.Content.ContainsKey("b"))
+            Dim broken As String = IO.Path.Combine(Folder, "broken.png")
+            IO.File.WriteAllText(broken, "not a picture")
+            Assert.True(Task.Run(Sub() worker.Execute(MessageActions.LoadVideo, "c", broken, WaitUntilReady:=True)).Wait(5000), "a failed load releases its caller")
         End Using
     End Sub
 

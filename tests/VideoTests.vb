@@ -19,6 +19,7 @@ Public Class VideoTests
         Dim server As New TVideoServer(Device, False)
         Run(server, MessageActions.LoadVideo, "mf", Video)
         AssertVideo(Of WMF_Video)(server, "mf")
+        Assert.Equal(0, WMFDLL.load_content(WMFDLL.new_videoplayer(Device.ComPointer, SlimDX.DXGI.Format.B8G8R8A8_UNorm), Video))
         Run(server, MessageActions.LoadVideoDirectShow, "ds", Video)
         AssertVideo(Of DS_Video)(server, "ds")
         Globals.GlobalSettings.setting_3DEngine.usedVideoEngine = Globals.VideoEngine.DirectShow
@@ -54,6 +55,8 @@ Public Class VideoTests
         Assert.Equal(New Byte() {Grey(2), Grey(2), Grey(2), 255}, FirstPixel(C, vc.video_texture))
         If TypeOf vc.video_player Is DS_Video Then Assert.NotEqual(IntPtr.Zero, vc.video_player.VideoPointer)
         Threading.Thread.Sleep(600)
+        server.CallSynchron()
+        Assert.Equal(Grey(2), FirstPixel(C, vc.video_texture)(0)) ' a grab writes nothing into the unmapped texture
         vc.CopyFrameToTexture(C)
         Assert.True(FirstPixel(C, vc.video_texture)(0) > Grey(2), "playback has moved on")
 
@@ -70,6 +73,11 @@ Public Class VideoTests
 
         Run(server, MessageActions.StopVideo, "v", Nothing)
         Assert.Equal(-1, vc.CopyFrameToTexture(C))
-        Run(server, MessageActions.UnloadVideo, "v", Nothing)
+        vc.mutex.WaitOne() ' as the host's CopyFrameToTexture holds it
+        Dim unload As Task = Task.Run(Sub() Run(server, MessageActions.UnloadVideo, "v", Nothing))
+        Assert.False(unload.Wait(300), "the unload waits for the frame copy")
+        vc.mutex.ReleaseMutex()
+        unload.Wait()
+        Assert.Null(vc.video_texture)
     End Sub
 End Class

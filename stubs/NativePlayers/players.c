@@ -48,23 +48,9 @@ static void unload(player *p) {
     p->status = STOPPED;
 }
 
-/* path is UTF-16, as the managed side marshals it; fopen takes UTF-8. */
-static int load(player *p, const uint16_t *path) {
-    char name[4096], line[512], *save;
-    size_t n = 0;
-    for (; *path && n + 4 < sizeof name; path++) {
-        uint32_t c = *path;
-        if (c >= 0xD800 && c < 0xDC00 && path[1] >= 0xDC00 && path[1] < 0xE000)
-            c = 0x10000 + ((c - 0xD800) << 10) + (*++path - 0xDC00);
-        if (c < 0x80) name[n++] = c;
-        else {
-            static const uint8_t lead[] = { 0, 0xC0, 0xE0, 0xF0 };
-            int extra = c < 0x800 ? 1 : c < 0x10000 ? 2 : 3;
-            name[n++] = lead[extra] | c >> 6 * extra;
-            while (extra--) name[n++] = 0x80 | (c >> 6 * extra & 0x3F);
-        }
-    }
-    name[n] = 0;
+/* name is a narrow (UTF-8) path, as fopen takes it. */
+static int load(player *p, const char *name) {
+    char line[512], *save;
     unload(p);
     int w = 0, h = 0;
     unsigned num = 0, den = 0;
@@ -92,6 +78,26 @@ static int load(player *p, const uint16_t *path) {
     p->luma = malloc((size_t)w * h);
     p->pixels = malloc((size_t)w * h * 4);
     return 0;
+}
+
+/* path is UTF-16, as the managed side marshals it for the wide entries. */
+static int load_wide(player *p, const uint16_t *path) {
+    char name[4096];
+    size_t n = 0;
+    for (; *path && n + 4 < sizeof name; path++) {
+        uint32_t c = *path;
+        if (c >= 0xD800 && c < 0xDC00 && path[1] >= 0xDC00 && path[1] < 0xE000)
+            c = 0x10000 + ((c - 0xD800) << 10) + (*++path - 0xDC00);
+        if (c < 0x80) name[n++] = c;
+        else {
+            static const uint8_t lead[] = { 0, 0xC0, 0xE0, 0xF0 };
+            int extra = c < 0x800 ? 1 : c < 0x10000 ? 2 : 3;
+            name[n++] = lead[extra] | c >> 6 * extra;
+            while (extra--) name[n++] = 0x80 | (c >> 6 * extra & 0x3F);
+        }
+    }
+    name[n] = 0;
+    return load(p, name);
 }
 
 static double length(player *p) { return p->frames ? p->frames / p->rate : 0; }
@@ -148,8 +154,8 @@ player *RentelinWMFVideo_new_videoplayer(void *d3d11Device, uint32_t format) {
     if (d3d11Device == NULL || format != 87) fail(p, 1, (int32_t)0x80070057); /* invalid argument */
     return p;
 }
-int RentelinWMFVideo_load_content(player *p, const uint16_t *path) { return load(p, path); }
-int RentelinWMFVideo_load_contentw(player *p, const uint16_t *path) { return load(p, path); }
+int RentelinWMFVideo_load_content(player *p, const char *path) { return load(p, path); }
+int RentelinWMFVideo_load_contentw(player *p, const uint16_t *path) { return load_wide(p, path); }
 int RentelinWMFVideo_unload_content(player *p) { unload(p); return 0; }
 int RentelinWMFVideo_play_content(player *p, double pos) { play(p, pos); return 0; }
 int RentelinWMFVideo_stop_content(player *p) { stop(p); return 0; }
@@ -173,7 +179,7 @@ int RentelinWMFVideo_get_last_error(player *p, uint16_t *code, int32_t *hr) {
 
 /* DirectShow: one global player. */
 static player ds = { .status = STOPPED };
-int load_content(const uint16_t *path) { return load(&ds, path); }
+int load_content(const uint16_t *path) { return load_wide(&ds, path); }
 int get_size(int *width, int *height) { *width = ds.width; *height = ds.height; return 0; }
 int unload_content(void) { unload(&ds); return 0; }
 int destroy_content(void) { unload(&ds); ds.error = 0; return 0; }
