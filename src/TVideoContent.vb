@@ -179,7 +179,7 @@ Public Class TVideoContent : Inherits TBaseContent
                 ' the texture is rebuilt before the copy so the native side receives a texture of
                 ' matching size.
                 If DirectCast(video_player, WMF_Video).ResolutionChanged() Then
-                    Me.CreateTexture(DirectCast(C, SlimDX.Direct3D11.DeviceChild).Device)
+                    Me.CreateTexture(C.Device)
                 End If
             End If
             result = video_player.CopyFrameToTexture(video_texture, C)

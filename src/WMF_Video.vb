@@ -52,11 +52,11 @@ Public Class WMF_Video : Inherits TBaseVideoPlayer
         Me.VideoRowStride = 4
         ' The native player is bound to this device's COM pointer. Textures later passed to
         ' grab_frame must come from the same device.
-        my_player = WMFDLL.new_videoplayer(DirectCast(C, SlimDX.ComObject).ComPointer, Format.B8G8R8A8_UNorm)
+        my_player = WMFDLL.new_videoplayer(C.ComPointer, Format.B8G8R8A8_UNorm)
         Dim errorCode As UInt16 = 0
         Dim longError As Int32 = 0
         If WMFDLL.get_last_error(my_player, errorCode, longError) Then
-            TCommand.Do(TCommand.TCommandTypes.Error, "WMF Videoplayer", "Mediaengine Error during creation " & CStr(CUInt(errorCode)) & " (" & longError & ") for file: " & myFile)
+            TCommand.Do(TCommand.TCommandTypes.Error, "WMF Videoplayer", "Mediaengine Error during creation " & errorCode & " (" & longError & ") for file: " & myFile)
             Me.failedDuringCreation = True
         End If
     End Sub
@@ -131,7 +131,7 @@ Public Class WMF_Video : Inherits TBaseVideoPlayer
         Dim errorCode As UInt16 = 0
         Dim longError As Int32 = 0
         If WMFDLL.get_last_error(my_player, errorCode, longError) Then
-            TCommand.Do(TCommand.TCommandTypes.Error, "WMF Videoplayer", "Mediaengine Error during loading " & CStr(CUInt(errorCode)) & " (" & longError & ") for file: " & myFile)
+            TCommand.Do(TCommand.TCommandTypes.Error, "WMF Videoplayer", "Mediaengine Error during loading " & errorCode & " (" & longError & ") for file: " & myFile)
         End If
         Dim w, h As Integer
         WMFDLL.get_size(my_player, w, h)
@@ -174,9 +174,9 @@ Public Class WMF_Video : Inherits TBaseVideoPlayer
         Dim errorCode As UInt16 = 0
         Dim longError As Int32 = 0
         If WMFDLL.get_last_error(my_player, errorCode, longError) Then
-            TCommand.Do(TCommand.TCommandTypes.Error, "WMF Videoplayer", "Mediaengine Error Code " & CStr(CUInt(errorCode)) & " (" & longError & ") for file: " & myFile)
+            TCommand.Do(TCommand.TCommandTypes.Error, "WMF Videoplayer", "Mediaengine Error Code " & errorCode & " (" & longError & ") for file: " & myFile)
         End If
-        Return WMFDLL.grab_frame(my_player, DirectCast(texture, SlimDX.ComObject).ComPointer)
+        Return WMFDLL.grab_frame(my_player, texture.ComPointer)
     End Function
 
 
@@ -217,7 +217,7 @@ Public Class WMF_Video : Inherits TBaseVideoPlayer
         Dim errorCode As UInt16 = 0
         Dim longError As Int32 = 0
         If WMFDLL.get_last_error(my_player, errorCode, longError) Then
-            TCommand.Do(TCommand.TCommandTypes.Error, "WMF Videoplayer", "Mediaengine Error during play " & CStr(CUInt(errorCode)) & " (" & longError & ") for file: " & myFile)
+            TCommand.Do(TCommand.TCommandTypes.Error, "WMF Videoplayer", "Mediaengine Error during play " & errorCode & " (" & longError & ") for file: " & myFile)
         End If
     End Sub
     Public Overrides Sub PauseVideo()
