@@ -151,7 +151,7 @@ Public Class DS_Video : Inherits TBaseVideoPlayer
         DS_VideoDLL.update()
         Dim subres As SlimDX.DataBox = C.MapSubresource(texture, 0, MapMode.WriteDiscard, MapFlags.None)
         DS_VideoDLL.BitmapData.Scan0 = subres.Data.DataPointer
-        Dim result = DS_VideoDLL.grab_frame()
+        DS_VideoDLL.grab_frame()
         C.UnmapSubresource(texture, 0)
     End Function
 
@@ -162,8 +162,7 @@ Public Class DS_Video : Inherits TBaseVideoPlayer
         Get
             Dim db As Double
             DS_VideoDLL.get_length(db)
-            Dim ts As TimeSpan = TimeSpan.FromSeconds(db)
-            Return ts
+            Return TimeSpan.FromSeconds(db)
         End Get
     End Property
 
@@ -171,8 +170,7 @@ Public Class DS_Video : Inherits TBaseVideoPlayer
         Get
             Dim db As Double
             DS_VideoDLL.get_pos(db)
-            Dim ts As TimeSpan = TimeSpan.FromSeconds(db)
-            Return ts
+            Return TimeSpan.FromSeconds(db)
         End Get
         Set(value As TimeSpan)
             DS_VideoDLL.set_manual_pos(value.TotalSeconds)

@@ -58,8 +58,7 @@ Public Class TVideoServer : Implements IDisposable
         If Action = MessageActions.SetIntensity Then
             Dim vc As TBaseContent = Nothing
             If Me.Content.TryGetValue(Message.Hash, vc) Then
-                Dim I As Single = Message.Value
-                vc.Intensity = I
+                vc.Intensity = Message.Value
             End If
         Else
             ' Polls every 1 ms until the worker has parsed this message. Only one message can be
@@ -240,16 +239,14 @@ Public Class TVideoServer : Implements IDisposable
             Case MessageActions.SetIntensity
                 Dim vc As TBaseContent = Nothing
                 If Content.TryGetValue(msg.Hash, vc) Then
-                    Dim I As Single = msg.Value
-                    vc.Intensity = I
+                    vc.Intensity = msg.Value
                 Else
                     Log("Content not found")
                 End If
             Case MessageActions.SetPosition
                 Dim vc As TBaseContent = Nothing
                 If Content.TryGetValue(msg.Hash, vc) Then
-                    Dim pos As Double = msg.Value
-                    vc.SetPosition(pos)
+                    vc.SetPosition(msg.Value)
                 Else
                     Log("Content not found")
                 End If

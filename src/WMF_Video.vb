@@ -145,7 +145,7 @@ Public Class WMF_Video : Inherits TBaseVideoPlayer
     Public Function ResolutionChanged() As Boolean
         Dim w, h As Integer
         WMFDLL.get_size(my_player, w, h)
-        If h <> (VideoHeight) Or w <> (VideoWidth) Then
+        If h <> VideoHeight Or w <> VideoWidth Then
             Me.VideoHeight = h
             Me.VideoWidth = w
             Return True
