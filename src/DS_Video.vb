@@ -160,17 +160,17 @@ Public Class DS_Video : Inherits TBaseVideoPlayer
     ''' </summary>
     Public Overrides ReadOnly Property Length As TimeSpan
         Get
-            Dim db As Double
-            DS_VideoDLL.get_length(db)
-            Return TimeSpan.FromSeconds(db)
+            Dim seconds As Double
+            DS_VideoDLL.get_length(seconds)
+            Return TimeSpan.FromSeconds(seconds)
         End Get
     End Property
 
     Public Overrides Property Position As TimeSpan
         Get
-            Dim db As Double
-            DS_VideoDLL.get_pos(db)
-            Return TimeSpan.FromSeconds(db)
+            Dim seconds As Double
+            DS_VideoDLL.get_pos(seconds)
+            Return TimeSpan.FromSeconds(seconds)
         End Get
         Set(value As TimeSpan)
             DS_VideoDLL.set_manual_pos(value.TotalSeconds)

@@ -46,13 +46,13 @@ Public Class WMF_Video : Inherits TBaseVideoPlayer
         End Set
     End Property
 
-    Public Sub New(C As SlimDX.Direct3D11.Device)
+    Public Sub New(Device As SlimDX.Direct3D11.Device)
         ' Stride here means bytes per pixel for B8G8R8A8. ImageByteSize for 1920x1080 is
         ' 1920*1080*4 = 8,294,400 bytes.
         Me.VideoRowStride = 4
         ' The native player is bound to this device's COM pointer. Textures later passed to
         ' grab_frame must come from the same device.
-        my_player = WMFDLL.new_videoplayer(C.ComPointer, Format.B8G8R8A8_UNorm)
+        my_player = WMFDLL.new_videoplayer(Device.ComPointer, Format.B8G8R8A8_UNorm)
         Dim errorCode As UInt16 = 0
         Dim longError As Int32 = 0
         If WMFDLL.get_last_error(my_player, errorCode, longError) Then
@@ -182,17 +182,17 @@ Public Class WMF_Video : Inherits TBaseVideoPlayer
 
     Public Overrides ReadOnly Property Length As TimeSpan
         Get
-            Dim db As Double
-            WMFDLL.get_length(my_player, db)
-            Return TimeSpan.FromSeconds(db)
+            Dim seconds As Double
+            WMFDLL.get_length(my_player, seconds)
+            Return TimeSpan.FromSeconds(seconds)
         End Get
     End Property
 
     Public Overrides Property Position As TimeSpan
         Get
-            Dim db As Double
-            WMFDLL.get_pos(my_player, db)
-            Return TimeSpan.FromSeconds(db)
+            Dim seconds As Double
+            WMFDLL.get_pos(my_player, seconds)
+            Return TimeSpan.FromSeconds(seconds)
         End Get
         Set(value As TimeSpan)
             WMFDLL.set_position(my_player, value.TotalSeconds)
